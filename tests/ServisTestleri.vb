@@ -60,3 +60,14 @@ Public Class AmbarToplamTestleri
         End Using
     End Sub
 End Class
+
+<Collection("Servis")>
+Public Class AmbarToplamOkTestleri
+    <Fact>
+    Public Sub HerAmbarIcinToplamVerir()
+        Using pos As New Pos
+            Dim cevap = pos.Gonder("|AmbarToplam|<LOGICALREF>1<LOGICALREF><DIVISNR>0<DIVISNR><FACTNR>0<FACTNR><FIRMNR>1<FIRMNR>||", "AmbarToplamok", "AmbarToplamerr")
+            Assert.Equal("|AmbarToplamok|<BAKIYE>8<BAKIYE><AMBARNO>0<AMBARNO><AMBAR>Merkez Ambar<AMBAR>#<BAKIYE>4,5<BAKIYE><AMBARNO>1<AMBARNO><AMBAR>Mağaza Ambarı<AMBAR>#<BAKIYE><BAKIYE><AMBARNO>2<AMBARNO><AMBAR>Depo<AMBAR>#||", cevap.Last)
+        End Using
+    End Sub
+End Class
