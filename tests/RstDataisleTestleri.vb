@@ -3,9 +3,9 @@
 Public Class RstDataisleTestleri
     Private Const TARIH As String = "TARIH=15.12.2026 17:40"
 
-    Private Function Fis(fisno As String, ckod As String) As DataSet
+    Private Function Fis(fisno As String) As DataSet
         Dim ds As New DataSet
-        TabloEkle(ds, "FATFIS", FATFIS, "ID=7;FISNO=" & fisno & ";POS=K1;" & TARIH & ";CKOD=" & ckod & ";NETTOT=250,5")
+        TabloEkle(ds, "FATFIS", FATFIS, "ID=7;FISNO=" & fisno & ";POS=K1;" & TARIH & ";CKOD=C900;NETTOT=250,5")
         TabloEkle(ds, "FATDETAY", FATDETAY, "ID=11;FATFISREF=7;MREF=1;BREF=1;MKOD=M001;MACK=Gömlek;MIKTAR=2;BRFIYAT=100", "ID=12;FATFISREF=7;MREF=2;BREF=1;MKOD=M002;MACK=Pantolon;MIKTAR=1;BRFIYAT=50,5")
         TabloEkle(ds, "FATIND", "FREF SREF TIP SIRA ITIP IORN ITUT", "FREF=7;SREF=11;ITUT=10", "FREF=7;SREF=0;ITUT=5")
         TabloEkle(ds, "FATSERILOT", "FISREF LINEREF TUR KOD ACK MIKTAR SLTIP MREF SLREF INTRANSREF INSLTRANSREF SONKULTAR LOCREF LOCCODE", "FISREF=7;LINEREF=11;KOD=LOT1;SONKULTAR=31.12.2027")
@@ -17,12 +17,17 @@ Public Class RstDataisleTestleri
         Return ds
     End Function
 
+    ''' <summary>Uploads the receipt and returns the DATAYAZ table of the ok frame.</summary>
+    Private Function FisGonder(pos As Pos, fisno As String) As DataTable
+        Return CevapTablosu(pos.Gonder(Mesaj("FaturaGonder", "K1", Fis(fisno)), "FaturaGonderok", "FaturaGondererr").Single, "FaturaGonderok")
+    End Function
+
     <Fact>
     Public Sub FisYazilirVeTekrariEklenmez()
         Dim fisno As String = "T-" & YeniNo()
         Sorgu("INSERT INTO POSSATISGONDER VALUES('" & fisno.Length + 9000 & "', '1')")
         Using pos As New Pos
-            Dim datayaz = CevapTablosu(pos.Gonder(Mesaj("FaturaGonder", "K1", Fis(fisno, "C900")), "FaturaGonderok", "FaturaGondererr").Single, "FaturaGonderok")
+            Dim datayaz = FisGonder(pos, fisno)
             Assert.Equal("7", datayaz.Rows.Cast(Of DataRow).Single()("ESKIID"))
             Dim yeniid As String = datayaz.Rows(0)("YENIID")
             Dim fatfis = Sorgu("SELECT * FROM FATFIS WHERE FISNO='" & fisno & "'")
@@ -40,7 +45,7 @@ Public Class RstDataisleTestleri
             Assert.Equal(0, Sorgu("SELECT AKTIF FROM POSSATISGONDER WHERE POSREF=" & fisno.Length + 9000).Rows(0)("AKTIF"))
 
             ' The same receipt again maps to the ID it already has and adds no row.
-            datayaz = CevapTablosu(pos.Gonder(Mesaj("FaturaGonder", "K1", Fis(fisno, "C900")), "FaturaGonderok", "FaturaGondererr").Single, "FaturaGonderok")
+            datayaz = FisGonder(pos, fisno)
             Assert.Equal({"7", yeniid}, {datayaz.Rows(0)("ESKIID"), datayaz.Rows(0)("YENIID")})
             Assert.Equal(1, Sorgu("SELECT ID FROM FATFIS WHERE FISNO='" & fisno & "'").Rows.Count)
             Assert.Equal(2, Sorgu("SELECT ID FROM FATDETAY WHERE FATFISREF=" & yeniid).Rows.Count)
@@ -49,10 +54,22 @@ Public Class RstDataisleTestleri
     End Sub
 
     <Fact>
+    Public Sub SatiriYazilamayanFisGeriAlinir()
+        Dim fisno As String = "T-" & YeniNo()
+        Dim ds As DataSet = Fis(fisno)
+        ds.Tables("FATDETAY").Rows(1)("MREF") = "M002"
+        Using pos As New Pos
+            Assert.Equal(0, CevapTablosu(pos.Gonder(Mesaj("FaturaGonder", "K1", ds), "FaturaGonderok", "FaturaGondererr").Single, "FaturaGonderok").Rows.Count)
+        End Using
+        Assert.Equal(0, Sorgu("SELECT ID FROM FATFIS WHERE FISNO='" & fisno & "'").Rows.Count)
+        Assert.Equal(0, Sorgu("SELECT ID FROM TAHSILAT WHERE FISNO='" & fisno & "'").Rows.Count)
+    End Sub
+
+    <Fact>
     Public Sub BeklemedekiFisAtlanir()
         Dim fisno As String = "Beklemede-" & YeniNo()
         Using pos As New Pos
-            Dim datayaz = CevapTablosu(pos.Gonder(Mesaj("FaturaGonder", "K1", Fis(fisno, "C900")), "FaturaGonderok", "FaturaGondererr").Single, "FaturaGonderok")
+            Dim datayaz = FisGonder(pos, fisno)
             Assert.Equal(0, datayaz.Rows.Count)
             Assert.Equal(0, Sorgu("SELECT ID FROM FATFIS WHERE FISNO='" & fisno & "'").Rows.Count)
         End Using
@@ -65,7 +82,7 @@ Public Class RstDataisleTestleri
         Using pos As New Pos
             Try
                 SqlSifre = "yanlis"
-                Assert.Equal("|FaturaGondererr|K1 Verileri İşlenemedi||", pos.Gonder(Mesaj("FaturaGonder", "K1", Fis(fisno, "C900")), "FaturaGonderok", "FaturaGondererr").Single)
+                Assert.Equal("|FaturaGondererr|K1 Verileri İşlenemedi||", pos.Gonder(Mesaj("FaturaGonder", "K1", Fis(fisno)), "FaturaGonderok", "FaturaGondererr").Single)
             Finally
                 SqlSifre = sifre
             End Try

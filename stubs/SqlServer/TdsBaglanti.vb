@@ -69,7 +69,8 @@ Public Class TdsBaglanti
                     Case Else : Exit Do
                 End Select
             Loop
-        Catch ex As IOException
+        Catch ex As Exception
+            If Not TypeOf ex Is IOException Then Console.Error.WriteLine(ex.ToString)
         Finally
             If vt IsNot Nothing Then vt.Dispose()
             istemci.Close()
@@ -203,7 +204,7 @@ Public Class TdsBaglanti
         Gonder(y)
     End Sub
 
-    ''' <summary>One RPC parameter value: character types (also as PLP) and the fixed-length number types.</summary>
+    ''' <summary>One RPC parameter value: character types (also as PLP and NTEXT) and the fixed-length number types.</summary>
     Private Function ParametreOku(r As BinaryReader) As Object
         Dim tip As Byte = r.ReadByte()
         Select Case tip
@@ -226,6 +227,12 @@ Public Class TdsBaglanti
                     bayt = r.ReadBytes(uzunluk)
                 End If
                 Return If(tip = &HE7 OrElse tip = &HEF, Encoding.Unicode.GetString(bayt), Encoding.GetEncoding(28591).GetString(bayt))
+            Case &H63
+                r.ReadInt32()
+                r.ReadBytes(5)
+                Dim uzunluk As Integer = r.ReadInt32()
+                If uzunluk = -1 Then Return Nothing
+                Return Encoding.Unicode.GetString(r.ReadBytes(uzunluk))
             Case &H26, &H6D, &H68
                 r.ReadByte()
                 Dim uzunluk As Integer = r.ReadByte()

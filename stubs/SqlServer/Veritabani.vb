@@ -25,7 +25,7 @@ Public Class Veritabani
         ad = veritabaniAdi
         If sqlite3_open16(Dosya(ad), db) <> 0 Then Throw New SqlHatasi("Cannot open database """ & ad & """.")
         sqlite3_busy_timeout(db, 15000)
-        Calistir("PRAGMA journal_mode=WAL", Nothing, New TdsYazici, False)
+        Calistir("PRAGMA encoding='UTF-8'; PRAGMA journal_mode=WAL", Nothing, New TdsYazici, False)
     End Sub
 
     Public Shared Function Dosya(veritabaniAdi As String) As String
