@@ -18,8 +18,8 @@ Public Class RstDataisleTestleri
     End Function
 
     ''' <summary>Uploads the receipt and returns the DATAYAZ table of the ok frame.</summary>
-    Private Function FisGonder(pos As Pos, fisno As String) As DataTable
-        Return CevapTablosu(pos.Gonder(Mesaj("FaturaGonder", "K1", Fis(fisno)), "FaturaGonderok", "FaturaGondererr").Single, "FaturaGonderok")
+    Private Function FisGonder(pos As Pos, ds As DataSet) As DataTable
+        Return CevapTablosu(pos.Gonder(Mesaj("FaturaGonder", "K1", ds), "FaturaGonderok", "FaturaGondererr").Single, "FaturaGonderok")
     End Function
 
     <Fact>
@@ -27,7 +27,7 @@ Public Class RstDataisleTestleri
         Dim fisno As String = "T-" & YeniNo()
         Sorgu("INSERT INTO POSSATISGONDER VALUES('" & fisno.Length + 9000 & "', '1')")
         Using pos As New Pos
-            Dim datayaz = FisGonder(pos, fisno)
+            Dim datayaz = FisGonder(pos, Fis(fisno))
             Assert.Equal("7", datayaz.Rows.Cast(Of DataRow).Single()("ESKIID"))
             Dim yeniid As String = datayaz.Rows(0)("YENIID")
             Dim fatfis = Sorgu("SELECT * FROM FATFIS WHERE FISNO='" & fisno & "'")
@@ -45,7 +45,7 @@ Public Class RstDataisleTestleri
             Assert.Equal(0, Sorgu("SELECT AKTIF FROM POSSATISGONDER WHERE POSREF=" & fisno.Length + 9000).Rows(0)("AKTIF"))
 
             ' The same receipt again maps to the ID it already has and adds no row.
-            datayaz = FisGonder(pos, fisno)
+            datayaz = FisGonder(pos, Fis(fisno))
             Assert.Equal({"7", yeniid}, {datayaz.Rows(0)("ESKIID"), datayaz.Rows(0)("YENIID")})
             Assert.Equal(1, Sorgu("SELECT ID FROM FATFIS WHERE FISNO='" & fisno & "'").Rows.Count)
             Assert.Equal(2, Sorgu("SELECT ID FROM FATDETAY WHERE FATFISREF=" & yeniid).Rows.Count)
@@ -59,7 +59,7 @@ Public Class RstDataisleTestleri
         Dim ds As DataSet = Fis(fisno)
         ds.Tables("FATDETAY").Rows(1)("MREF") = "M002"
         Using pos As New Pos
-            Assert.Equal(0, CevapTablosu(pos.Gonder(Mesaj("FaturaGonder", "K1", ds), "FaturaGonderok", "FaturaGondererr").Single, "FaturaGonderok").Rows.Count)
+            Assert.Equal(0, FisGonder(pos, ds).Rows.Count)
         End Using
         Assert.Equal(0, Sorgu("SELECT ID FROM FATFIS WHERE FISNO='" & fisno & "'").Rows.Count)
         Assert.Equal(0, Sorgu("SELECT ID FROM TAHSILAT WHERE FISNO='" & fisno & "'").Rows.Count)
@@ -69,7 +69,7 @@ Public Class RstDataisleTestleri
     Public Sub BeklemedekiFisAtlanir()
         Dim fisno As String = "Beklemede-" & YeniNo()
         Using pos As New Pos
-            Dim datayaz = FisGonder(pos, fisno)
+            Dim datayaz = FisGonder(pos, Fis(fisno))
             Assert.Equal(0, datayaz.Rows.Count)
             Assert.Equal(0, Sorgu("SELECT ID FROM FATFIS WHERE FISNO='" & fisno & "'").Rows.Count)
         End Using
