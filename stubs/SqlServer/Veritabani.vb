@@ -137,13 +137,18 @@ Public Class Veritabani
         If tip.Contains("DATE") AndAlso tarihMi Then Return TdsYazici.DATETIMN
         If dolu.Count = 0 Then
             If tip.Contains("INT") Then Return TdsYazici.INTN
-            If tip.Contains("FLOA") OrElse tip.Contains("REAL") OrElse tip.Contains("DOUB") Then Return TdsYazici.FLTN
+            If OndalikMi(tip) Then Return TdsYazici.FLTN
             Return TdsYazici.NVARCHAR
         End If
         If dolu.All(Function(d) TypeOf d Is Long) Then Return TdsYazici.INTN
         If dolu.All(Function(d) TypeOf d Is Long OrElse TypeOf d Is Double) Then Return TdsYazici.FLTN
         If tip = "" AndAlso tarihMi Then Return TdsYazici.DATETIMN
         Return TdsYazici.NVARCHAR
+    End Function
+
+    ''' <summary>A declared type that SQLite stores as a floating-point number.</summary>
+    Private Shared Function OndalikMi(tip As String) As Boolean
+        Return tip.Contains("FLOA") OrElse tip.Contains("REAL") OrElse tip.Contains("DOUB")
     End Function
 
     ' ---------------------------------------------------------------- T-SQL to SQLite
@@ -243,7 +248,10 @@ Public Class Veritabani
         Dim ekle = Regex.Match(Maskele(sql), "^\s*INSERT\s+INTO\s+(\w+)\s*VALUES\s*\(", Secenek)
         If ekle.Success Then Return EklemeCevir(sql, ekle)
         ' Any other statement: date literals become ISO text, which sorts and compares as dates.
-        Return Regex.Replace(sql, "'((?:[^']|'')*)'", Function(m) If(TarihCevir(m.Groups(1).Value) Is Nothing, m.Value, "'" & TarihCevir(m.Groups(1).Value) & "'"))
+        Return Regex.Replace(sql, "'((?:[^']|'')*)'", Function(m)
+                                                           Dim tarih As String = TarihCevir(m.Groups(1).Value)
+                                                           Return If(tarih Is Nothing, m.Value, "'" & tarih & "'")
+                                                       End Function)
     End Function
 
     ''' <summary>Names the other database as an attached schema; this database needs no name.</summary>
@@ -296,7 +304,7 @@ Public Class Veritabani
             If metin = "" Then Return "0"
             If Long.TryParse(metin, NumberStyles.AllowLeadingSign, CultureInfo.InvariantCulture, tamsayi) Then Return tamsayi.ToString(CultureInfo.InvariantCulture)
             Throw New SqlHatasi("Conversion failed when converting the varchar value '" & deger & "' to data type int.")
-        ElseIf tip.Contains("FLOA") OrElse tip.Contains("REAL") OrElse tip.Contains("DOUB") Then
+        ElseIf OndalikMi(tip) Then
             Dim sayi As Double
             If metin = "" Then Return "0"
             If Double.TryParse(metin, NumberStyles.Float, CultureInfo.InvariantCulture, sayi) Then Return sayi.ToString("R", CultureInfo.InvariantCulture)
