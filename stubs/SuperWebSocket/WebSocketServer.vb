@@ -29,7 +29,10 @@ Public Class WebSocketServer
 
     Public Function Setup(port As Integer) As Boolean
         dinleyici = New WebSocketSharp.Server.WebSocketServer(port)
-        dinleyici.AddWebSocketService(Of WebSocketSession)("/", Sub(s) s.Sunucu = Me)
+        dinleyici.AddWebSocketService(Of WebSocketSession)("/", Sub(s)
+                                                                s.Sunucu = Me
+                                                                s.IgnoreExtensions = True
+                                                            End Sub)
         Return True
     End Function
 
