@@ -132,7 +132,7 @@ Public Class TdsYazici
                     Case INTN : w.Write(CLng(deger))
                     Case FLTN : w.Write(CDbl(deger))
                     Case DATETIMN
-                        Dim tarih = DateTime.ParseExact(deger, "yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
+                        Dim tarih = DateTime.ParseExact(deger, Veritabani.IsoTarih, CultureInfo.InvariantCulture)
                         w.Write(CInt((tarih.Date - New DateTime(1900, 1, 1)).TotalDays))
                         w.Write(CUInt(Math.Round(tarih.TimeOfDay.TotalMilliseconds * 0.3)))
                 End Select

@@ -14,7 +14,7 @@ End Class
 Public Class Veritabani
     Implements IDisposable
     Const Secenek As RegexOptions = RegexOptions.IgnoreCase Or RegexOptions.CultureInvariant
-    Const IsoTarih As String = "yyyy-MM-dd HH:mm:ss"
+    Public Const IsoTarih As String = "yyyy-MM-dd HH:mm:ss"
     Private db As IntPtr
     Private ReadOnly ad As String
     Private ReadOnly ekliler As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
@@ -210,6 +210,18 @@ Public Class Veritabani
         Return maske.Length
     End Function
 
+    ''' <summary>The items of the comma list that starts at bas, each as {start, end}, up to the end of its scope.</summary>
+    Private Shared Function ListeOgeleri(sql As String, bas As Integer) As List(Of Integer())
+        Dim maske As String = Maskele(sql)
+        Dim ogeler As New List(Of Integer())
+        Do
+            Dim son As Integer = KapsamSonu(maske, bas, True)
+            ogeler.Add({bas, son})
+            If son >= sql.Length OrElse sql(son) <> ","c Then Return ogeler
+            bas = son + 1
+        Loop
+    End Function
+
     Private Function Cevir(ifade As String) As String
         Dim sql As String = ifade
         sql = Degistir(sql, "^\s*IF\s+OBJECT_ID\s*\(\s*'[^']*'\s*\)\s+IS\s+NULL\s+CREATE\s+TABLE\b", Function(m) "CREATE TABLE IF NOT EXISTS")
@@ -229,14 +241,7 @@ Public Class Veritabani
         ' Select items written NAME=expression become expression AS NAME.
         Dim secimler = Regex.Matches(Maskele(sql), "\bSELECT\s+(DISTINCT\s+)?", Secenek)
         For s As Integer = secimler.Count - 1 To 0 Step -1
-            Dim bas As Integer = secimler(s).Index + secimler(s).Length
-            Dim ogeler As New List(Of Integer()) From {}
-            Do
-                Dim son As Integer = KapsamSonu(Maskele(sql), bas, True)
-                ogeler.Add({bas, son})
-                If son >= sql.Length OrElse sql(son) <> ","c Then Exit Do
-                bas = son + 1
-            Loop
+            Dim ogeler = ListeOgeleri(sql, secimler(s).Index + secimler(s).Length)
             For o As Integer = ogeler.Count - 1 To 0 Step -1
                 Dim oge As String = sql.Substring(ogeler(o)(0), ogeler(o)(1) - ogeler(o)(0))
                 Dim m = Regex.Match(Maskele(oge), "^\s*([A-Za-z_]\w*)\s*=(?![=<>])", Secenek)
@@ -270,7 +275,6 @@ Public Class Veritabani
     ''' </summary>
     Private Function EklemeCevir(sql As String, ekle As Match) As String
         Dim kolonlar As New List(Of String()) ' name, type
-        Dim y As New TdsYazici
         Dim stmt As IntPtr
         If sqlite3_prepare16_v2(db, "PRAGMA table_info(" & ekle.Groups(1).Value & ")", -1, stmt, IntPtr.Zero) <> 0 Then Throw New SqlHatasi(SonHata())
         While sqlite3_step(stmt) = SQLITE_ROW
@@ -281,14 +285,7 @@ Public Class Veritabani
         End While
         sqlite3_finalize(stmt)
         If kolonlar.Count = 0 Then Throw New SqlHatasi("Invalid object name '" & ekle.Groups(1).Value & "'.")
-        Dim bas As Integer = ekle.Index + ekle.Length
-        Dim degerler As New List(Of String)
-        Do
-            Dim son As Integer = KapsamSonu(Maskele(sql), bas, True)
-            degerler.Add(sql.Substring(bas, son - bas).Trim)
-            If son >= sql.Length OrElse sql(son) <> ","c Then Exit Do
-            bas = son + 1
-        Loop
+        Dim degerler = ListeOgeleri(sql, ekle.Index + ekle.Length).Select(Function(o) sql.Substring(o(0), o(1) - o(0)).Trim).ToList
         If degerler.Count <> kolonlar.Count Then Throw New SqlHatasi("Column name or number of supplied values does not match table definition.")
         For i As Integer = 0 To degerler.Count - 1
             Dim m = Regex.Match(degerler(i), "^'((?:[^']|'')*)'$")
