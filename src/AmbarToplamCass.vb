@@ -126,6 +126,7 @@ Public Class AmbarToplamCass
         Catch
             hatayaz("AmbarToplamı Okunurken Hata Oluştu. " + Err.GetException.StackTrace)
             session.Send("|AmbarToplamerr|" & Err.Description & "||")
+            lgcon.Close()
         End Try
 
     End Sub

@@ -35,7 +35,7 @@ Public Class DataHazirlaClass
         hatayaz("DataHazirla  datasettex " & datasettex)
         Try
             ' GNC and POS are both required, even for "yeni". If either is missing, control goes
-            ' to the Catch below, which only logs, and nothing is sent to the client.
+            ' to the Catch below, which logs it and sends an Error frame to the client.
             Dim GNC_ As String = Split(datasettex, "<GNC>")(1)
             Dim postokencode As String = Split(datasettex, "<POS>")(1)
             ' Any GNC value other than "yeni" or "mevcut" does nothing.
@@ -66,6 +66,7 @@ Public Class DataHazirlaClass
 
         Catch ex As Exception
             hatayaz("DataHazirla Hata Oluştu. " + Err.Description + Environment.NewLine + Err.GetException.StackTrace.ToString + Environment.NewLine)
+            session_.Send("|Error|" & ex.Message & "||")
         End Try
     End Sub
 

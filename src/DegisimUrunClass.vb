@@ -133,7 +133,7 @@ Public Class DegisimUrunClass
                     lcomm1.Parameters.AddWithValue("@telno", telno)
                     lrecset = lcomm1.ExecuteReader()
                     ' If several cards share the phone, the last CODE read wins. If none match,
-                    ' cariref stays "" and CKOD is compared with "".
+                    ' cariref stays "" and the lookup below returns no lines.
                     While lrecset.Read()
                         cariref = lrecset("CODE").ToString
                     End While
@@ -141,10 +141,12 @@ Public Class DegisimUrunClass
                 Catch ex As Exception
                     hatayaz("Getcariharaket Logo Cari Kart  " & Err.Description)
                     session.Send("|degisimurunyukleerr|" + Err.Description + "||")
+                    lgcon.Close()
                     Exit Sub
                 End Try
                 wherecariekle = " AND CKOD=@carideger"
                 wherecarideger = cariref
+                If cariref = "" Then wherecariekle = " AND 1=0"
             Else
                 If cariokod_ <> "" Then
                     wherecariekle = " AND CKOD=@carideger"
@@ -327,12 +329,13 @@ Public Class DegisimUrunClass
                 mystr = Encoding.UTF8.GetString(sw.ToArray())
             End Using
             session.Send("|degisimurunyukleok|" + mystr + "||")
-            ' lgcon is closed only here, on the successful path.
+            ' lgcon is closed here, and in the Catch blocks when a query fails.
             lgcon.Close()
 
         Catch ex As Exception
             hatayaz("degisimurunyukleok Okunurken Hata Oluştu. " + Err.Description)
             session.Send("|degisimurunyukleerr|" + Err.Description + "||")
+            lgcon.Close()
         End Try
     End Sub
 
@@ -341,9 +344,11 @@ Public Class DegisimUrunClass
 
     ' IDisposable
     Protected Overridable Sub Dispose(disposing As Boolean)
-        ' Releases nothing. lgcon, lcomm1 and lrecset are not touched here.
+        ' Closes and releases lgcon and lcomm1; closing lgcon also ends lrecset.
         If Not Me.disposedValue Then
             If disposing Then
+                lgcon.Dispose()
+                lcomm1.Dispose()
             End If
         End If
         Me.disposedValue = True

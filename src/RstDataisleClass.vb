@@ -23,6 +23,10 @@ Public Class RstDataisleClass
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
+                connectionkapat()
+                rcomm1.Dispose()
+                rgcon.Dispose()
+                RDcon.Dispose()
             End If
         End If
         Me.disposedValue = True
@@ -61,6 +65,7 @@ Public Class RstDataisleClass
             If (rgcon.State = ConnectionState.Open) Then
                 ' Rpos Commandlar Belirleniyor.
                 rcomm1.Connection = rgcon
+                rcomm1.Parameters.Clear()
                 rcomm1.CommandText = "Set DateFormat dmy"
                 rcomm1.ExecuteNonQuery()
                 Return True
@@ -176,6 +181,11 @@ Public Class RstDataisleClass
             Rakamduzelt = "0"
         End Try
     End Function
+    ''' <summary>Adds the value to rcomm1 as its next parameter and returns the parameter's name for the SQL text.</summary>
+    Function parametre(ByVal deger As String) As String
+        parametre = "@p" & rcomm1.Parameters.Count
+        rcomm1.Parameters.AddWithValue(parametre, deger)
+    End Function
     Public Function fisisle(ByVal kasaadi As String, ByVal data As String) As Boolean
         tumdatareaderkapat()
         logisle(kasaadi, data)
@@ -207,7 +217,8 @@ Public Class RstDataisleClass
             If dataSet.Tables.Contains("POSSATISGONDER") Then
                 Dim myDataRow() = dataSet.Tables("POSSATISGONDER").Select("")
                 For Each drow1 As DataRow In myDataRow
-                    rcomm1.CommandText = "UPDATE POSSATISGONDER SET AKTIF='0' Where POSREF='" + drow1("POSREF").ToString + "'"
+                    rcomm1.Parameters.Clear()
+                    rcomm1.CommandText = "UPDATE POSSATISGONDER SET AKTIF='0' Where POSREF=" + parametre(drow1("POSREF").ToString)
                     rcomm1.ExecuteNonQuery()
                 Next
             End If
@@ -229,7 +240,8 @@ Public Class RstDataisleClass
                     faturadetaycontrol = 0
                     carikrfsrtf = 0
                     rcomm1.Connection = rgcon
-                    rcomm1.CommandText = "SELECT * FROM FATFIS WHERE FISNO='" + drow("FISNO").ToString + "' AND POS='" + drow("POS").ToString + "' AND DRM>0"
+                    rcomm1.Parameters.Clear()
+                    rcomm1.CommandText = "SELECT * FROM FATFIS WHERE FISNO=" + parametre(drow("FISNO").ToString) + " AND POS=" + parametre(drow("POS").ToString) + " AND DRM>0"
                     recset = rcomm1.ExecuteReader()
                     While recset.Read
                         kaytoycontrol = 1
@@ -238,6 +250,7 @@ Public Class RstDataisleClass
                     recset.Close()
                     If kaytoycontrol = 1 Then
                         rcomm1.Connection = rgcon
+                        rcomm1.Parameters.Clear()
                         rcomm1.CommandText = "SELECT * FROM FATDETAY WHERE FATFISREF='" + faturaidrakamalindi + "'"
                         recset = rcomm1.ExecuteReader()
                         While recset.Read
@@ -248,6 +261,7 @@ Public Class RstDataisleClass
                         If faturadetaycontrol = 0 Then
                             RstDataisleLog(kasaadi + ":" + drow("FISNO").ToString + " Numaralı Fatura Satırları Bulunamadı. Fatura Fişi Silindi.")
                             rcomm1.Connection = rgcon
+                            rcomm1.Parameters.Clear()
                             rcomm1.CommandText = "DELETE FROM FATFIS WHERE ID='" + faturaidrakamalindi + "'"
                             rcomm1.ExecuteNonQuery()
                         Else
@@ -275,44 +289,47 @@ Public Class RstDataisleClass
 
                             Try
 
+                                rcomm1.Parameters.Clear()
                                 rcomm1.CommandText = "SET TRANSACTION ISOLATION LEVEL READ COMMITTED BEGIN TRANSACTION"
                                 rcomm1.ExecuteNonQuery()
                                 RstDataisleLog("TRANSACTION START")
                             Catch
                                 RstDataisleLog("TRANSACTION START: " + Microsoft.VisualBasic.Err.Description)
                                 carikrfsrtf = 1
+                                GoTo ttc
                             End Try
                             Try
                                 Try
 
+                                    rcomm1.Parameters.Clear()
                                     rcomm1.CommandText = "INSERT INTO FATFIS VALUES(" +
-                                    "'" + drow("TIP").ToString + "'," +
+                                    parametre(drow("TIP").ToString) + "," +
                                     "'3'," +
-                                    "'" + drow("FIRMNO").ToString + "'," +
-                                    "'" + drow("POSREF").ToString + "'," +
-                                    "'" + drow("POS").ToString + "'," +
-                                    "'" + drow("FISNO").ToString + "'," +
+                                    parametre(drow("FIRMNO").ToString) + "," +
+                                    parametre(drow("POSREF").ToString) + "," +
+                                    parametre(drow("POS").ToString) + "," +
+                                    parametre(drow("FISNO").ToString) + "," +
                                     "'" + Date.Parse(drow("TARIH").ToString).ToString("dd.MM.yyyy HH:mm") + "'," +
-                                    "'" + drow("BELNO").ToString + "'," +
-                                    "'" + drow("ISYR").ToString + "'," +
-                                    "'" + drow("BLM").ToString + "'," +
-                                    "'" + drow("FBR").ToString + "'," +
-                                    "'" + drow("AMBAR").ToString + "'," +
-                                    "'" + drow("OZKOD").ToString + "'," +
-                                    "'" + drow("YETKOD").ToString + "'," +
-                                    "'" + drow("SATEL").ToString + "'," +
-                                    "'" + drow("SATELREF").ToString + "'," +
-                                    "'" + drow("CARIREF").ToString + "'," +
-                                    "'" + drow("CKOD").ToString + "'," +
-                                    "'" + drow("UNVAN").ToString + "'," +
-                                    "'" + drow("ENTEGSET").ToString + "'," +
-                                            "'" + drow("LFISREF").ToString + "'," +
-                                            "'" + drow("SFISREF").ToString + "'," +
-                                            "'" + drow("DH").ToString + "'," +
-                                            "'" + drow("PROFILID").ToString + "'," +
-                                            "'" + drow("ODMPLREF").ToString + "'," +
-                                            "'" + drow("CRINDORAN").ToString + "'," +
-                                            "'" + drow("CRINDTIP").ToString + "'," +
+                                    parametre(drow("BELNO").ToString) + "," +
+                                    parametre(drow("ISYR").ToString) + "," +
+                                    parametre(drow("BLM").ToString) + "," +
+                                    parametre(drow("FBR").ToString) + "," +
+                                    parametre(drow("AMBAR").ToString) + "," +
+                                    parametre(drow("OZKOD").ToString) + "," +
+                                    parametre(drow("YETKOD").ToString) + "," +
+                                    parametre(drow("SATEL").ToString) + "," +
+                                    parametre(drow("SATELREF").ToString) + "," +
+                                    parametre(drow("CARIREF").ToString) + "," +
+                                    parametre(drow("CKOD").ToString) + "," +
+                                    parametre(drow("UNVAN").ToString) + "," +
+                                    parametre(drow("ENTEGSET").ToString) + "," +
+                                            parametre(drow("LFISREF").ToString) + "," +
+                                            parametre(drow("SFISREF").ToString) + "," +
+                                            parametre(drow("DH").ToString) + "," +
+                                            parametre(drow("PROFILID").ToString) + "," +
+                                            parametre(drow("ODMPLREF").ToString) + "," +
+                                            parametre(drow("CRINDORAN").ToString) + "," +
+                                            parametre(drow("CRINDTIP").ToString) + "," +
                                             "'" + Rakamduzelt(drow("TRCURR").ToString) + "'," +
                                             "'" + Rakamduzelt(drow("TRRATE").ToString) + "'," +
                                             "'" + Rakamduzelt(drow("TRNET").ToString) + "'," +
@@ -325,14 +342,14 @@ Public Class RstDataisleClass
                                             "'" + Rakamduzelt(drow("GROSTOT").ToString) + "'," +
                                             "'" + Rakamduzelt(drow("NETTOT").ToString) + "'," +
                                             "'" + Rakamduzelt(drow("DNETTOT").ToString) + "'," +
-                                                "'" + drow("LFISNO").ToString + "'," +
-                                                "'" + drow("THSTIP").ToString + "'," +
-                                                "'" + drow("PSR").ToString + "'," +
-                                                "'" + drow("UYEKOD").ToString + "'," +
+                                                parametre(drow("LFISNO").ToString) + "," +
+                                                parametre(drow("THSTIP").ToString) + "," +
+                                                parametre(drow("PSR").ToString) + "," +
+                                                parametre(drow("UYEKOD").ToString) + "," +
                                                 "'0'," +
                                                 "'0'," +
                                                 "''," +
-                                                "'" + drow("ACK1").ToString + "','" + drow("ACK2").ToString + "','" + drow("GUID").ToString + "','" + drow("TASIYICI").ToString + "','" + Fzno + "','" + drow("LSATELREF").ToString + "'); SELECT SCOPE_IDENTITY() AS SCOPE_ID_COLUMN"
+                                                parametre(drow("ACK1").ToString) + "," + parametre(drow("ACK2").ToString) + "," + parametre(drow("GUID").ToString) + "," + parametre(drow("TASIYICI").ToString) + "," + parametre(Fzno) + "," + parametre(drow("LSATELREF").ToString) + "); SELECT SCOPE_IDENTITY() AS SCOPE_ID_COLUMN"
 
                                     recset = rcomm1.ExecuteReader()
                                     While recset.Read
@@ -366,22 +383,23 @@ Public Class RstDataisleClass
                                                 faturaindirimlerilistesi.Add(drow1("ID").ToString)
                                             End If
 
+                                            rcomm1.Parameters.Clear()
                                             rcomm1.CommandText = "INSERT INTO FATDETAY VALUES(" +
-                                            "'" + drow1("TIP").ToString + "'," +
+                                            parametre(drow1("TIP").ToString) + "," +
                                             "'" + faturadetayidrakamalindi + "'," +
-                                            "'" + drow1("MREF").ToString + "'," +
+                                            parametre(drow1("MREF").ToString) + "," +
                                             "'" + sqltirnak(drow1("MKOD").ToString) + "'," +
                                             "'" + sqltirnak(drow1("MACK").ToString) + "'," +
                                             "'" + Rakamduzelt(drow1("MIKTAR").ToString) + "'," +
-                                            "'" + drow1("BIRIM").ToString + "'," +
-                                            "'" + drow1("BREF").ToString + "'," +
-                                            "'" + drow1("BSETREF").ToString + "'," +
+                                            parametre(drow1("BIRIM").ToString) + "," +
+                                            parametre(drow1("BREF").ToString) + "," +
+                                            parametre(drow1("BSETREF").ToString) + "," +
                                             "'" + Rakamduzelt(drow1("FACT1").ToString) + "'," +
                                             "'" + Rakamduzelt(drow1("FACT2").ToString) + "'," +
-                                            "'" + drow1("AMBAR").ToString + "'," +
+                                            parametre(drow1("AMBAR").ToString) + "," +
                                             "'" + Rakamduzelt(drow1("BRFIYAT").ToString) + "'," +
                                             "'" + Rakamduzelt(drow1("DBRFIYAT").ToString) + "'," +
-                                            "'" + drow1("DNO").ToString + "'," +
+                                            parametre(drow1("DNO").ToString) + "," +
                                             "'" + Rakamduzelt(drow1("DKUR").ToString) + "'," +
                                             "'" + Rakamduzelt(drow1("KDV").ToString) + "'," +
                                             "'" + Rakamduzelt(drow1("KDVDHL").ToString) + "'," +
@@ -391,26 +409,26 @@ Public Class RstDataisleClass
                                             "'" + Rakamduzelt(drow1("MATRAH").ToString) + "'," +
                                             "'" + Rakamduzelt(drow1("NETTUTAR").ToString) + "'," +
                                             "'" + Rakamduzelt(drow1("TOPIND").ToString) + "'," +
-                                            "'" + drow1("IZLEME").ToString + "'," +
-                                            "'" + drow1("LFISREF").ToString + "'," +
-                                            "'" + drow1("KREF").ToString + "'," +
-                                            "'" + drow1("KTUR").ToString + "'," +
+                                            parametre(drow1("IZLEME").ToString) + "," +
+                                            parametre(drow1("LFISREF").ToString) + "," +
+                                            parametre(drow1("KREF").ToString) + "," +
+                                            parametre(drow1("KTUR").ToString) + "," +
                                             "'" + Rakamduzelt(drow1("ORJBRFIYAT").ToString) + "'," +
-                                            "'" + drow1("MANFLAG").ToString + "'," +
-                                            "'" + drow1("LINEACK").ToString + "'," +
-                                            "'" + drow1("VARYANTREF").ToString + "'," +
-                                            "'" + drow1("VARYANTKOD").ToString + "'," +
-                                            "'" + drow1("VARYANTACK").ToString + "'," +
-                                            "'" + drow1("LINETYPE").ToString + "'," +
-                                            "'" + drow1("PREVLINEREF").ToString + "'," +
-                                            "'" + drow1("PREVLINENO").ToString + "'," +
-                                            "'" + drow1("KAMPANYA_REF_NO").ToString + "'," +
-                                            "'" + drow1("ALTSTOK_REF").ToString + "'," +
-                                            "'" + drow1("ANASTOK_REF").ToString + "'," +
-                                            "'" + drow1("ORDTRANSREF").ToString + "'," +
-                                            "'" + drow1("ORDFICHEREF").ToString + "'," +
-                                            "'" + drow1("BEDAVA").ToString + "'," +
-                                            "'" + drow1("LOCTRACKING").ToString + "'); SELECT SCOPE_IDENTITY() AS SCOPE_ID_COLUMN"
+                                            parametre(drow1("MANFLAG").ToString) + "," +
+                                            parametre(drow1("LINEACK").ToString) + "," +
+                                            parametre(drow1("VARYANTREF").ToString) + "," +
+                                            parametre(drow1("VARYANTKOD").ToString) + "," +
+                                            parametre(drow1("VARYANTACK").ToString) + "," +
+                                            parametre(drow1("LINETYPE").ToString) + "," +
+                                            parametre(drow1("PREVLINEREF").ToString) + "," +
+                                            parametre(drow1("PREVLINENO").ToString) + "," +
+                                            parametre(drow1("KAMPANYA_REF_NO").ToString) + "," +
+                                            parametre(drow1("ALTSTOK_REF").ToString) + "," +
+                                            parametre(drow1("ANASTOK_REF").ToString) + "," +
+                                            parametre(drow1("ORDTRANSREF").ToString) + "," +
+                                            parametre(drow1("ORDFICHEREF").ToString) + "," +
+                                            parametre(drow1("BEDAVA").ToString) + "," +
+                                            parametre(drow1("LOCTRACKING").ToString) + "); SELECT SCOPE_IDENTITY() AS SCOPE_ID_COLUMN"
 
                                             recset = rcomm1.ExecuteReader()
                                             While recset.Read
@@ -434,12 +452,13 @@ Public Class RstDataisleClass
                                                         Else
                                                             faturaindirimlerisatirliistesi.Add((drow3("FREF").ToString + drow3("SREF").ToString + drow3("TIP").ToString + drow3("SIRA").ToString + drow3("ITIP").ToString + drow3("IORN").ToString + drow3("ITUT").ToString))
                                                         End If
+                                                        rcomm1.Parameters.Clear()
                                                         rcomm1.CommandText = "INSERT INTO FATIND VALUES" +
                                                 "('" + faturadetayidrakamalindi + "'," +
                                                 "'" + faturadetayodemeidrakamalindi + "'," +
-                                                "'" + drow3("TIP").ToString + "'," +
-                                                "'" + drow3("SIRA").ToString + "'," +
-                                                "'" + drow3("ITIP").ToString + "'," +
+                                                parametre(drow3("TIP").ToString) + "," +
+                                                parametre(drow3("SIRA").ToString) + "," +
+                                                parametre(drow3("ITIP").ToString) + "," +
                                                 "'" + Rakamduzelt(drow3("IORN").ToString) + "'," +
                                                 "'" + Rakamduzelt(drow3("ITUT").ToString) + "')"
                                                         rcomm1.ExecuteNonQuery()
@@ -465,21 +484,22 @@ kpa2:
                                                         Else
                                                             serilot.Add(drow4("FISREF").ToString + drow4("LINEREF").ToString + drow4("TUR").ToString + drow4("KOD").ToString + drow4("MIKTAR").ToString + drow4("MIKTAR").ToString)
                                                         End If
+                                                        rcomm1.Parameters.Clear()
                                                         rcomm1.CommandText = "INSERT INTO FATSERILOT VALUES(" +
-                                                "'" + drow4("TUR").ToString + "'," +
+                                                parametre(drow4("TUR").ToString) + "," +
                                                 "'" + sqltirnak(drow4("KOD").ToString) + "'," +
                                                 "'" + sqltirnak(drow4("ACK").ToString) + "'," +
                                                 "'" + Rakamduzelt(drow4("MIKTAR").ToString) + "'," +
                                                 "'" + faturadetayidrakamalindi + "'," +
                                                 "'" + faturadetayodemeidrakamalindi + "'," +
-                                                "'" + drow4("SLTIP").ToString + "'," +
-                                                "'" + drow4("MREF").ToString + "'," +
-                                                "'" + drow4("SLREF").ToString + "'," +
-                                                "'" + drow4("INTRANSREF").ToString + "'," +
-                                                "'" + drow4("INSLTRANSREF").ToString + "'," +
+                                                parametre(drow4("SLTIP").ToString) + "," +
+                                                parametre(drow4("MREF").ToString) + "," +
+                                                parametre(drow4("SLREF").ToString) + "," +
+                                                parametre(drow4("INTRANSREF").ToString) + "," +
+                                                parametre(drow4("INSLTRANSREF").ToString) + "," +
                                                 "'" + Date.Parse(drow4("SONKULTAR").ToString.ToString).ToString("dd.MM.yyyy") + "'," +
-                                                "'" + drow4("LOCREF").ToString + "'," +
-                                                "'" + drow4("LOCCODE").ToString + "')"
+                                                parametre(drow4("LOCREF").ToString) + "," +
+                                                parametre(drow4("LOCCODE").ToString) + ")"
                                                         rcomm1.ExecuteNonQuery()
 br3:
                                                     Next drow4
@@ -508,12 +528,13 @@ kpa:
                                                 Else
                                                     beden.Add(drow1("FREF").ToString + drow1("SREF").ToString + drow1("TIP").ToString + drow1("SIRA").ToString + drow1("ITIP").ToString + drow1("IORN").ToString + drow1("ITUT").ToString)
                                                 End If
+                                                rcomm1.Parameters.Clear()
                                                 rcomm1.CommandText = "INSERT INTO FATIND VALUES" +
                                                         "('" + faturadetayidrakamalindi + "'," +
                                                         "'0'," +
-                                                        "'" + drow1("TIP").ToString + "'," +
-                                                        "'" + drow1("SIRA").ToString + "'," +
-                                                        "'" + drow1("ITIP").ToString + "'," +
+                                                        parametre(drow1("TIP").ToString) + "," +
+                                                        parametre(drow1("SIRA").ToString) + "," +
+                                                        parametre(drow1("ITIP").ToString) + "," +
                                                         "'" + Rakamduzelt(drow1("IORN").ToString) + "'," +
                                                         "'" + Rakamduzelt(drow1("ITUT").ToString) + "')"
                                                 rcomm1.ExecuteNonQuery()
@@ -547,44 +568,45 @@ br4:
                                             Catch
                                             End Try
 
+                                            rcomm1.Parameters.Clear()
                                             rcomm1.CommandText = "INSERT INTO TAHSILAT VALUES(" +
                                                     "'0'," +
-                                                    "'" + drow1("FIRMNO").ToString + "'," +
-                                                    "'" + drow1("FISNO").ToString + "'," +
+                                                    parametre(drow1("FIRMNO").ToString) + "," +
+                                                    parametre(drow1("FISNO").ToString) + "," +
                                                     "'" + Date.Parse(drow1("TARIH").ToString).ToString("dd.MM.yyyy HH:mm") + "'," +
-                                                    "'" + drow1("FISTIP").ToString + "'," +
-                                                    "'" + drow1("TIP").ToString + "'," +
-                                                    "'" + drow1("ISYR").ToString + "'," +
-                                                    "'" + drow1("BLM").ToString + "'," +
-                                                    "'" + drow1("OZKOD").ToString + "'," +
-                                                    "'" + drow1("YETKOD").ToString + "'," +
-                                                    "'" + drow1("SATEL").ToString + "'," +
-                                                    "'" + drow1("CARIREF").ToString + "'," +
+                                                    parametre(drow1("FISTIP").ToString) + "," +
+                                                    parametre(drow1("TIP").ToString) + "," +
+                                                    parametre(drow1("ISYR").ToString) + "," +
+                                                    parametre(drow1("BLM").ToString) + "," +
+                                                    parametre(drow1("OZKOD").ToString) + "," +
+                                                    parametre(drow1("YETKOD").ToString) + "," +
+                                                    parametre(drow1("SATEL").ToString) + "," +
+                                                    parametre(drow1("CARIREF").ToString) + "," +
                                                     "'" + sqltirnak(drow1("CKOD").ToString) + "'," +
                                                     "'" + sqltirnak(drow1("UNVAN").ToString) + "'," +
-                                                    "'" + drow1("KASAREF").ToString + "'," +
-                                                    "'" + drow1("KASA").ToString + "'," +
-                                                    "'" + drow1("KKBANKREF").ToString + "'," +
-                                                    "'" + drow1("KKHSPREF").ToString + "'," +
-                                                    "'" + drow1("KKHSP").ToString + "'," +
+                                                    parametre(drow1("KASAREF").ToString) + "," +
+                                                    parametre(drow1("KASA").ToString) + "," +
+                                                    parametre(drow1("KKBANKREF").ToString) + "," +
+                                                    parametre(drow1("KKHSPREF").ToString) + "," +
+                                                    parametre(drow1("KKHSP").ToString) + "," +
                                                     "'" + sqltirnak(drow1("ACK").ToString) + "'," +
                                                     "'" + Rakamduzelt(drow1("TUTAR").ToString) + "'," +
                                                     "'" + Rakamduzelt(drow1("DTUTAR").ToString) + "'," +
                                                     "'" + Rakamduzelt(drow1("DKUR").ToString) + "'," +
-                                                    "'" + drow1("FATNO").ToString + "'," +
+                                                    parametre(drow1("FATNO").ToString) + "," +
                                                     "'" + faturadetayidrakamalindi + "'," +
-                                                    "'" + drow1("LFISNO").ToString + "'," +
-                                                    "'" + drow1("LFISREF").ToString + "'," +
-                                                    "'" + drow1("POSREF").ToString + "'," +
-                                                    "'" + drow1("POSACK").ToString + "'," +
-                                                    "'" + drow1("GSN").ToString + "'," +
+                                                    parametre(drow1("LFISNO").ToString) + "," +
+                                                    parametre(drow1("LFISREF").ToString) + "," +
+                                                    parametre(drow1("POSREF").ToString) + "," +
+                                                    parametre(drow1("POSACK").ToString) + "," +
+                                                    parametre(drow1("GSN").ToString) + "," +
                                                     "'" + Rakamduzelt(drow1("NKT").ToString) + "'," +
                                                     "'" + Rakamduzelt(drow1("PUSTU").ToString) + "'," +
-                                                    "'" + drow1("ODMREF").ToString + "'," +
-                                                    "'" + drow1("ODMKOD").ToString + "'," +
-                                                    "'" + tahsilatzno + "'," +
-                                                    "'" + drow1("ODEMEYEREL").ToString + "'," +
-                                                    "'" + drow1("TRCURR").ToString + "'); SELECT SCOPE_IDENTITY() AS SCOPE_ID_COLUMN"
+                                                    parametre(drow1("ODMREF").ToString) + "," +
+                                                    parametre(drow1("ODMKOD").ToString) + "," +
+                                                    parametre(tahsilatzno) + "," +
+                                                    parametre(drow1("ODEMEYEREL").ToString) + "," +
+                                                    parametre(drow1("TRCURR").ToString) + "); SELECT SCOPE_IDENTITY() AS SCOPE_ID_COLUMN"
 
                                             recset = rcomm1.ExecuteReader()
                                             Dim tahsilat1indralindi As String = ""
@@ -611,10 +633,11 @@ br5:
                                         Dim myDataRow1() As DataRow = dataSet.Tables("PUAN").Select("FATREF ='" + drow("ID").ToString + "'")
                                         Dim drow1 As DataRow
                                         For Each drow1 In myDataRow1
+                                            rcomm1.Parameters.Clear()
                                             rcomm1.CommandText = "INSERT INTO PUAN VALUES(" +
-                                                    "'" + drow1("TIP").ToString + "'," +
+                                                    parametre(drow1("TIP").ToString) + "," +
                                                     "'" + faturadetayidrakamalindi + "'," +
-                                                    "'" + drow1("UMKODU").ToString + "'," +
+                                                    parametre(drow1("UMKODU").ToString) + "," +
                                                     "'" + Rakamduzelt(drow1("PUAN").ToString) + "'," +
                                                     "'" + Rakamduzelt(drow1("PTUTAR").ToString) + "'," +
                                                     "'1'," +
@@ -638,6 +661,7 @@ br5:
                                         Dim myDataRow1() As DataRow = dataSet.Tables("OKCDATA").Select("FATREF ='" + drow("ID").ToString + "'")
                                         Dim drow1 As DataRow
                                         For Each drow1 In myDataRow1
+                                            rcomm1.Parameters.Clear()
                                             rcomm1.CommandText = "INSERT INTO OKCDATA VALUES(" +
                                                 "'" + drow1("ISLEMTIP").ToString + "'," +
                                                 "'" + drow1("ODEMETIP").ToString + "'," +
@@ -680,22 +704,27 @@ ttc:
                                     datayazoklistrow("ESKIID") = drow("ID").ToString
                                     datayazoklistrow("YENIID") = faturadetayidrakamalindi.ToString
                                     datayazoklist.Rows.Add(datayazoklistrow)
-                                    rcomm1.CommandText = "UPDATE FATFIS SET MRKID='" + faturadetayidrakamalindi.ToString + "',POSID='" + drow("ID").ToString + "' WHERE ID='" + faturadetayidrakamalindi.ToString + "'"
+                                    rcomm1.Parameters.Clear()
+                                    rcomm1.CommandText = "UPDATE FATFIS SET MRKID='" + faturadetayidrakamalindi.ToString + "',POSID=" + parametre(drow("ID").ToString) + " WHERE ID='" + faturadetayidrakamalindi.ToString + "'"
                                     rcomm1.ExecuteNonQuery()
 
                                 End If
 
 
                                 Try
+                                    rcomm1.Parameters.Clear()
                                     rcomm1.CommandText = "COMMIT TRANSACTION"
                                     rcomm1.ExecuteNonQuery()
                                     RstDataisleLog("COMMIT TRANSACTIONN")
                                 Catch
                                     RstDataisleLog("ROLLBACK TRANSACTION ERROR: " + Microsoft.VisualBasic.Err.Description)
+                                    datayazoklist.Rows.Remove(datayazoklistrow)
+                                    carikrfsrtf = 1
                                 End Try
                             End If
                             If carikrfsrtf = 1 Then
                                 Try
+                                    rcomm1.Parameters.Clear()
                                     rcomm1.CommandText = "ROLLBACK TRANSACTION"
                                     rcomm1.ExecuteNonQuery()
                                     RstDataisleLog("ROLLBACK TRANSACTION")
@@ -746,6 +775,7 @@ ttc:
         Dim faturaidrakamalindi As String = ""
         Dim faturadetayidrakamalindi As String = ""
         Dim carikrfsrtf As Integer = 0
+        Dim kayithatasi As Boolean = False
 
         rcomm1.Connection = rgcon
         Try
@@ -758,7 +788,8 @@ ttc:
                 Dim drow As DataRow
                 For Each drow In myDataRow
                     kaytoycontrol = 0
-                    rcomm1.CommandText = "SELECT * FROM TAHSILAT  WITH(NOLOCK) WHERE FISNO='" + drow("FISNO").ToString + "' AND POSACK='" + kasaadi + "'"
+                    rcomm1.Parameters.Clear()
+                    rcomm1.CommandText = "SELECT * FROM TAHSILAT  WITH(NOLOCK) WHERE FISNO=" + parametre(drow("FISNO").ToString) + " AND POSACK=" + parametre(kasaadi)
                     recset = rcomm1.ExecuteReader()
                     While recset.Read
                         kaytoycontrol = 1
@@ -776,50 +807,52 @@ ttc:
                         Catch
                         End Try
                         Try
+                            rcomm1.Parameters.Clear()
                             rcomm1.CommandText = "INSERT INTO TAHSILAT VALUES(" +
                                                        "'0'," +
-                                                       "'" + drow("FIRMNO").ToString + "'," +
-                                                       "'" + drow("FISNO").ToString + "'," +
+                                                       parametre(drow("FIRMNO").ToString) + "," +
+                                                       parametre(drow("FISNO").ToString) + "," +
                                                        "'" + Date.Parse(drow("TARIH").ToString).ToString("dd.MM.yyyy HH:mm") + "'," +
-                                                       "'" + drow("FISTIP").ToString + "'," +
-                                                       "'" + drow("TIP").ToString + "'," +
-                                                       "'" + drow("ISYR").ToString + "'," +
-                                                       "'" + drow("BLM").ToString + "'," +
-                                                       "'" + drow("OZKOD").ToString + "'," +
-                                                       "'" + drow("YETKOD").ToString + "'," +
-                                                       "'" + drow("SATEL").ToString + "'," +
-                                                       "'" + drow("CARIREF").ToString + "'," +
+                                                       parametre(drow("FISTIP").ToString) + "," +
+                                                       parametre(drow("TIP").ToString) + "," +
+                                                       parametre(drow("ISYR").ToString) + "," +
+                                                       parametre(drow("BLM").ToString) + "," +
+                                                       parametre(drow("OZKOD").ToString) + "," +
+                                                       parametre(drow("YETKOD").ToString) + "," +
+                                                       parametre(drow("SATEL").ToString) + "," +
+                                                       parametre(drow("CARIREF").ToString) + "," +
                                                        "'" + sqltirnak(drow("CKOD").ToString) + "'," +
                                                        "'" + sqltirnak(drow("UNVAN").ToString) + "'," +
-                                                       "'" + drow("KASAREF").ToString + "'," +
-                                                       "'" + drow("KASA").ToString + "'," +
-                                                       "'" + drow("KKBANKREF").ToString + "'," +
-                                                       "'" + drow("KKHSPREF").ToString + "'," +
-                                                       "'" + drow("KKHSP").ToString + "'," +
+                                                       parametre(drow("KASAREF").ToString) + "," +
+                                                       parametre(drow("KASA").ToString) + "," +
+                                                       parametre(drow("KKBANKREF").ToString) + "," +
+                                                       parametre(drow("KKHSPREF").ToString) + "," +
+                                                       parametre(drow("KKHSP").ToString) + "," +
                                                        "'" + sqltirnak(drow("ACK").ToString) + "'," +
                                                        "'" + Rakamduzelt(drow("TUTAR").ToString) + "'," +
                                                        "'" + Rakamduzelt(drow("DTUTAR").ToString) + "'," +
                                                        "'" + Rakamduzelt(drow("DKUR").ToString) + "'," +
-                                                       "'" + drow("FATNO").ToString + "'," +
+                                                       parametre(drow("FATNO").ToString) + "," +
                                                        "'0'," +
-                                                       "'" + drow("LFISNO").ToString + "'," +
-                                                       "'" + drow("LFISREF").ToString + "'," +
-                                                       "'" + drow("POSREF").ToString + "'," +
-                                                       "'" + drow("POSACK").ToString + "'," +
-                                                       "'" + drow("GSN").ToString + "'," +
+                                                       parametre(drow("LFISNO").ToString) + "," +
+                                                       parametre(drow("LFISREF").ToString) + "," +
+                                                       parametre(drow("POSREF").ToString) + "," +
+                                                       parametre(drow("POSACK").ToString) + "," +
+                                                       parametre(drow("GSN").ToString) + "," +
                                                        "'" + Rakamduzelt(drow("NKT").ToString) + "'," +
                                                        "'" + Rakamduzelt(drow("PUSTU").ToString) + "'," +
-                                                       "'" + drow("ODMREF").ToString + "'," +
-                                                       "'" + drow("ODMKOD").ToString + "'," +
-                                                       "'" + fzno + "'," +
-                                                       "'" + drow("ODEMEYEREL").ToString + "'," +
-                                                       "'" + drow("TRCURR").ToString + "')"
+                                                       parametre(drow("ODMREF").ToString) + "," +
+                                                       parametre(drow("ODMKOD").ToString) + "," +
+                                                       parametre(fzno) + "," +
+                                                       parametre(drow("ODEMEYEREL").ToString) + "," +
+                                                       parametre(drow("TRCURR").ToString) + ")"
 
                             rcomm1.ExecuteNonQuery()
 
                         Catch
                             RstDataisleLog(kasaadi + ":" + "3-Faturasız Tahsilatlar Aktarılırken Hata Oluştu. " + Microsoft.VisualBasic.Err.Description)
                             carikrfsrtf = 1
+                            kayithatasi = True
                         End Try
 
 
@@ -834,6 +867,7 @@ ttc:
             carikrfsrtf = 1
             Return False
         End Try
+        If kayithatasi Then Return False
         Return True
     End Function
 
@@ -859,6 +893,7 @@ ttc:
         Dim faturaidrakamalindi As String = ""
         Dim faturadetayidrakamalindi As String = ""
         Dim carikrfsrtf As Integer = 0
+        Dim kayithatasi As Boolean = False
 
         rcomm1.Connection = rgcon
         Try
@@ -871,7 +906,8 @@ ttc:
                 Dim drow As DataRow
                 For Each drow In myDataRow
                     kaytoycontrol = 0
-                    rcomm1.CommandText = "SELECT * FROM GUNSONU  WITH(NOLOCK) WHERE EID='" + drow("ID").ToString + "' AND POSACK='" + kasaadi + "'"
+                    rcomm1.Parameters.Clear()
+                    rcomm1.CommandText = "SELECT * FROM GUNSONU  WITH(NOLOCK) WHERE EID=" + parametre(drow("ID").ToString) + " AND POSACK=" + parametre(kasaadi)
                     recset = rcomm1.ExecuteReader()
                     While recset.Read
                         kaytoycontrol = 1
@@ -882,45 +918,62 @@ ttc:
                         carikrfsrtf = 1
                     Else
                         Try
+                            rcomm1.Parameters.Clear()
+                            rcomm1.CommandText = "BEGIN TRANSACTION"
+                            rcomm1.ExecuteNonQuery()
+                            rcomm1.Parameters.Clear()
                             rcomm1.CommandText = "INSERT INTO GUNSONU VALUES(" +
                                 "'1'," +
-                                "'" + drow("FIRMNO").ToString + "'," +
+                                parametre(drow("FIRMNO").ToString) + "," +
                                 "'" + Date.Parse(drow("TARIH").ToString).ToString("dd.MM.yyyy HH:mm") + "'," +
-                                "'" + drow("ISYR").ToString + "'," +
-                                "'" + drow("BLM").ToString + "'," +
-                                "'" + drow("SATELREF").ToString + "'," +
-                                "'" + drow("SATEL").ToString + "'," +
-                                "'" + drow("POSREF").ToString + "'," +
-                                "'" + drow("POSACK").ToString + "'," +
-                                "'" + drow("BANK1").ToString + "'," +
+                                parametre(drow("ISYR").ToString) + "," +
+                                parametre(drow("BLM").ToString) + "," +
+                                parametre(drow("SATELREF").ToString) + "," +
+                                parametre(drow("SATEL").ToString) + "," +
+                                parametre(drow("POSREF").ToString) + "," +
+                                parametre(drow("POSACK").ToString) + "," +
+                                parametre(drow("BANK1").ToString) + "," +
                                 "'" + Rakamduzelt(drow("BANK1TOP").ToString) + "'," +
-                                "'" + drow("BANK2").ToString + "'," +
+                                parametre(drow("BANK2").ToString) + "," +
                                 "'" + Rakamduzelt(drow("BANK2TOP").ToString) + "'," +
-                                "'" + drow("BANK3").ToString + "'," +
+                                parametre(drow("BANK3").ToString) + "," +
                                 "'" + Rakamduzelt(drow("BANK3TOP").ToString) + "'," +
                                 "'" + Rakamduzelt(drow("BANKTOP").ToString) + "'," +
                                 "'" + Rakamduzelt(drow("BANKFILITOP").ToString) + "'," +
-                                "'" + drow("KASAREF").ToString + "'," +
-                                "'" + drow("KASA").ToString + "'," +
+                                parametre(drow("KASAREF").ToString) + "," +
+                                parametre(drow("KASA").ToString) + "," +
                                 "'" + Rakamduzelt(drow("NAKITATUT").ToString) + "'," +
                                 "'" + Rakamduzelt(drow("NAKITGTUT").ToString) + "'," +
                                 "'" + Rakamduzelt(drow("NAKITCTUT").ToString) + "'," +
                                 "'" + Rakamduzelt(drow("NAKITTOP").ToString) + "'," +
                                 "'" + Rakamduzelt(drow("NAKITSATUT").ToString) + "'," +
                                 "'" + Rakamduzelt(drow("NAKITFILITOP").ToString) + "'," +
-                                "'" + drow("ID").ToString + "'); SELECT SCOPE_IDENTITY() AS SCOPE_ID_COLUMN"
+                                parametre(drow("ID").ToString) + "); SELECT SCOPE_IDENTITY() AS SCOPE_ID_COLUMN"
                             Dim yenigunsonuid As String = ""
                             recset = rcomm1.ExecuteReader()
                             While recset.Read
                                 yenigunsonuid = recset("SCOPE_ID_COLUMN").ToString
                             End While
                             recset.Close()
-                            rcomm1.CommandText = "UPDATE TAHSILAT SET GSN='" + yenigunsonuid + "' WHERE GSN='" + drow("ID").ToString + "'"
+                            rcomm1.Parameters.Clear()
+                            rcomm1.CommandText = "UPDATE TAHSILAT SET GSN='" + yenigunsonuid + "' WHERE GSN=" + parametre(drow("ID").ToString) + " AND POSACK=" + parametre(kasaadi)
+                            rcomm1.ExecuteNonQuery()
+                            rcomm1.Parameters.Clear()
+                            rcomm1.CommandText = "COMMIT TRANSACTION"
                             rcomm1.ExecuteNonQuery()
 
                         Catch
                             RstDataisleLog(kasaadi + ":" + "GünSonu Aktarılırken Hata Oluştu. " + Microsoft.VisualBasic.Err.Description)
                             carikrfsrtf = 1
+                            kayithatasi = True
+                            tumdatareaderkapat()
+                            Try
+                                rcomm1.Parameters.Clear()
+                                rcomm1.CommandText = "ROLLBACK TRANSACTION"
+                                rcomm1.ExecuteNonQuery()
+                            Catch
+                                RstDataisleLog("ROLLBACK TRANSACTION ERROR: " + Microsoft.VisualBasic.Err.Description)
+                            End Try
                         End Try
 
 
@@ -935,6 +988,7 @@ ttc:
             carikrfsrtf = 1
             Return False
         End Try
+        If kayithatasi Then Return False
         Return True
     End Function
 
@@ -962,6 +1016,7 @@ ttc:
         Dim faturaidrakamalindi As String = ""
         Dim faturadetayidrakamalindi As String = ""
         Dim carikrfsrtf As Integer = 0
+        Dim kayithatasi As Boolean = False
 
         rcomm1.Connection = rgcon
         Try
@@ -974,7 +1029,8 @@ ttc:
                 Dim drow As DataRow
                 For Each drow In myDataRow
                     kaytoycontrol = 0
-                    rcomm1.CommandText = "SELECT * FROM DEGISIM WHERE FISNO='" + drow("FISNO").ToString + "'"
+                    rcomm1.Parameters.Clear()
+                    rcomm1.CommandText = "SELECT * FROM DEGISIM WHERE FISNO=" + parametre(drow("FISNO").ToString)
                     recset = rcomm1.ExecuteReader()
                     While recset.Read
                         kaytoycontrol = 1
@@ -985,38 +1041,39 @@ ttc:
                         carikrfsrtf = 1
                     Else
                         Try
+                            rcomm1.Parameters.Clear()
                             rcomm1.CommandText = "INSERT INTO DEGISIM VALUES(" +
-                                "'" + drow("FISNO").ToString + "'," +
+                                parametre(drow("FISNO").ToString) + "," +
                                 "'" + Date.Parse(drow("TARIH").ToString).ToString("dd.MM.yyyy HH:mm") + "'," +
                                 "'0'," +
-                                "'" + drow("FIS_TARIH").ToString + "'," +
-                                "'" + drow("FIS_FISNO").ToString + "'," +
-                                "'" + drow("MREF").ToString + "'," +
-                                "'" + drow("BARKOD").ToString + "'," +
-                                "'" + drow("MKOD").ToString + "'," +
-                                "'" + drow("MACK").ToString + "'," +
+                                parametre(drow("FIS_TARIH").ToString) + "," +
+                                parametre(drow("FIS_FISNO").ToString) + "," +
+                                parametre(drow("MREF").ToString) + "," +
+                                parametre(drow("BARKOD").ToString) + "," +
+                                parametre(drow("MKOD").ToString) + "," +
+                                parametre(drow("MACK").ToString) + "," +
                                 "'" + Rakamduzelt(drow("MIKTAR").ToString) + "'," +
-                                "'" + drow("BIRIM").ToString + "'," +
+                                parametre(drow("BIRIM").ToString) + "," +
                                 "'" + Rakamduzelt(drow("KDV").ToString) + "'," +
                                 "'" + Rakamduzelt(drow("FIYAT").ToString) + "'," +
-                                "'" + drow("BREF").ToString + "'," +
-                                "'" + drow("FACT1").ToString + "'," +
-                                "'" + drow("FACT2").ToString + "'," +
-                                "'" + drow("MREF_2").ToString + "'," +
-                                "'" + drow("BARKOD_2").ToString + "'," +
-                                "'" + drow("MKOD_2").ToString + "'," +
-                                "'" + drow("MACK_2").ToString + "'," +
+                                parametre(drow("BREF").ToString) + "," +
+                                parametre(drow("FACT1").ToString) + "," +
+                                parametre(drow("FACT2").ToString) + "," +
+                                parametre(drow("MREF_2").ToString) + "," +
+                                parametre(drow("BARKOD_2").ToString) + "," +
+                                parametre(drow("MKOD_2").ToString) + "," +
+                                parametre(drow("MACK_2").ToString) + "," +
                                 "'" + Rakamduzelt(drow("MIKTAR_2").ToString) + "'," +
-                                "'" + drow("BIRIM_2").ToString + "'," +
+                                parametre(drow("BIRIM_2").ToString) + "," +
                                 "'" + Rakamduzelt(drow("KDV_2").ToString) + "'," +
                                 "'" + Rakamduzelt(drow("FIYAT_2").ToString) + "'," +
-                                "'" + drow("BREF_2").ToString + "'," +
+                                parametre(drow("BREF_2").ToString) + "," +
                                 "'" + Rakamduzelt(drow("FACT1_2").ToString) + "'," +
                                 "'" + Rakamduzelt(drow("FACT2_2").ToString) + "'," +
-                                "'" + drow("ISYR").ToString + "'," +
-                                "'" + drow("BLM").ToString + "'," +
-                                "'" + drow("FBR").ToString + "'," +
-                                "'" + drow("AMBAR").ToString + "'); SELECT SCOPE_IDENTITY() AS SCOPE_ID_COLUMN"
+                                parametre(drow("ISYR").ToString) + "," +
+                                parametre(drow("BLM").ToString) + "," +
+                                parametre(drow("FBR").ToString) + "," +
+                                parametre(drow("AMBAR").ToString) + "); SELECT SCOPE_IDENTITY() AS SCOPE_ID_COLUMN"
 
                             Dim yeniid As String = ""
                             recset = rcomm1.ExecuteReader()
@@ -1028,6 +1085,7 @@ ttc:
                         Catch
                             RstDataisleLog(kasaadi + ":" + "DEGISIM Aktarılırken Hata Oluştu. " + Microsoft.VisualBasic.Err.Description)
                             carikrfsrtf = 1
+                            kayithatasi = True
                         End Try
 
 
@@ -1042,6 +1100,7 @@ ttc:
             carikrfsrtf = 1
             Return False
         End Try
+        If kayithatasi Then Return False
         Return True
     End Function
 
@@ -1086,9 +1145,10 @@ ttc:
                 Dim myDataRow() = dataSet.Tables("LOG").Select("")
                 For Each drow As DataRow In myDataRow
                     recordekleyinsert = 0
-                    rcomm1.CommandText = "SELECT ID FROM LOG WHERE TIP='" + drow("TIP").ToString + "' AND DRM='" + drow("DRM").ToString + "' AND KULREF='" + drow("KULREF").ToString +
-                    "' AND POSREF='" + drow("POSREF").ToString + "' AND FISNO='" + drow("FISNO").ToString +
-                        "' AND TARIH='" + Date.Parse(drow("TARIH").ToString).ToString("dd.MM.yyyy HH:mm") + "' AND MREF='" + drow("MREF").ToString + "'"
+                    rcomm1.Parameters.Clear()
+                    rcomm1.CommandText = "SELECT ID FROM LOG WHERE TIP=" + parametre(drow("TIP").ToString) + " AND DRM=" + parametre(drow("DRM").ToString) + " AND KULREF=" + parametre(drow("KULREF").ToString) +
+                    " AND POSREF=" + parametre(drow("POSREF").ToString) + " AND FISNO=" + parametre(drow("FISNO").ToString) +
+                        " AND TARIH='" + Date.Parse(drow("TARIH").ToString).ToString("dd.MM.yyyy HH:mm") + "' AND MREF=" + parametre(drow("MREF").ToString)
                     recset = rcomm1.ExecuteReader()
                     While recset.Read
                         recordekleyinsert = 1
@@ -1096,20 +1156,21 @@ ttc:
                     End While
                     recset.Close()
                     If recordekleyinsert = 0 Then
+                        rcomm1.Parameters.Clear()
                         rcomm1.CommandText = "INSERT INTO LOG VALUES(" +
-                        "'" + drow("TIP").ToString + "'," +
-                        "'" + drow("DRM").ToString + "'," +
-                        "'" + drow("KULREF").ToString + "'," +
-                        "'" + drow("KUL").ToString + "'," +
-                        "'" + drow("POSREF").ToString + "'," +
-                        "'" + drow("POS").ToString + "'," +
-                        "'" + drow("FISNO").ToString + "'," +
+                        parametre(drow("TIP").ToString) + "," +
+                        parametre(drow("DRM").ToString) + "," +
+                        parametre(drow("KULREF").ToString) + "," +
+                        parametre(drow("KUL").ToString) + "," +
+                        parametre(drow("POSREF").ToString) + "," +
+                        parametre(drow("POS").ToString) + "," +
+                        parametre(drow("FISNO").ToString) + "," +
                         "'" + Date.Parse(drow("TARIH").ToString).ToString("dd.MM.yyyy HH:mm") + "'," +
-                        "'" + drow("MREF").ToString + "'," +
-                        "'" + drow("MKOD").ToString + "'," +
-                        "'" + drow("MACK").ToString + "'," +
-                        "'" + drow("ISTIP").ToString + "'," +
-                        "'" + rakamvn(drow("TUTAR").ToString) + "')"
+                        parametre(drow("MREF").ToString) + "," +
+                        parametre(drow("MKOD").ToString) + "," +
+                        parametre(drow("MACK").ToString) + "," +
+                        parametre(drow("ISTIP").ToString) + "," +
+                        parametre(rakamvn(drow("TUTAR").ToString)) + ")"
                         rcomm1.ExecuteNonQuery()
                     End If
                 Next drow

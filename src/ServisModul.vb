@@ -85,7 +85,6 @@ Module ServisModul
                 Case "GunsonuGonder" : sonuc = RstDataisle_.gunsonuStart(kasaadi, data)
                 Case "DegisimGonder" : sonuc = RstDataisle_.degisimStart(kasaadi, data)
             End Select
-            RstDataisle_.connectionkapat()
             If sonuc = False Then
                 session.Send("|" & komut & "err|" & kasaadi & " Verileri İşlenemedi||")
                 Return

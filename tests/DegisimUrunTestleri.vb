@@ -37,6 +37,8 @@ Public Class DegisimUrunTestleri
         Dim ozkod As String = paramcariozkod, ozkodno As String = paramcariozkodno
         Using pos As New Pos
             FisGonder(pos, "C003", "M001")
+            ' A sale without a customer: a phone that finds no card must not bring its lines.
+            FisGonder(pos, "", "M002")
             Try
                 paramcariozkod = "TOPTAN, BAYI"
                 paramcariozkodno = "1"
@@ -84,7 +86,7 @@ Public Class DegisimUrunTestleri
             Dim fisno As String = FisGonder(pos, "C001", "M002")
             Assert.Equal("8690000000028", Yukle(pos, "", "", fisno, "").Rows(0)("BARKOD"))
             Assert.Equal({"|DataHazirlaok|||"}, pos.Gonder("|DataHazirla|<GNC>mevcut<GNC><POS>7<POS>||", "DataHazirlaok", "Error"))
-            Assert.True(pos.Sessiz("|DataHazirla|<GNC>yeni<GNC>||"))
+            Assert.StartsWith("|Error|", pos.Gonder("|DataHazirla|<GNC>yeni<GNC>||", "DataHazirlaok", "Error").Single)
         End Using
     End Sub
 End Class

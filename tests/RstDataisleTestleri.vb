@@ -5,7 +5,7 @@ Public Class RstDataisleTestleri
 
     Private Function Fis(fisno As String) As DataSet
         Dim ds As New DataSet
-        TabloEkle(ds, "FATFIS", FATFIS, "ID=7;FISNO=" & fisno & ";POS=K1;" & TARIH & ";CKOD=C900;NETTOT=250,5")
+        TabloEkle(ds, "FATFIS", FATFIS, "ID=7;FISNO=" & fisno & ";POS=K1;" & TARIH & ";CKOD=C900;UNVAN=O'Neil Tekstil;NETTOT=250,5")
         TabloEkle(ds, "FATDETAY", FATDETAY, "ID=11;FATFISREF=7;MREF=1;BREF=1;MKOD=M001;MACK=Gömlek;MIKTAR=2;BRFIYAT=100", "ID=12;FATFISREF=7;MREF=2;BREF=1;MKOD=M002;MACK=Pantolon;MIKTAR=1;BRFIYAT=50,5")
         TabloEkle(ds, "FATIND", "FREF SREF TIP SIRA ITIP IORN ITUT", "FREF=7;SREF=11;ITUT=10", "FREF=7;SREF=0;ITUT=5")
         TabloEkle(ds, "FATSERILOT", "FISREF LINEREF TUR KOD ACK MIKTAR SLTIP MREF SLREF INTRANSREF INSLTRANSREF SONKULTAR LOCREF LOCCODE", "FISREF=7;LINEREF=11;KOD=LOT1;SONKULTAR=31.12.2027")
@@ -32,7 +32,7 @@ Public Class RstDataisleTestleri
             Dim yeniid As String = datayaz.Rows(0)("YENIID")
             Dim fatfis = Sorgu("SELECT * FROM FATFIS WHERE FISNO='" & fisno & "'")
             Assert.Equal(yeniid, fatfis.Rows.Cast(Of DataRow).Single()("ID").ToString)
-            Assert.Equal({"3", yeniid, "7", "250,5", "15.12.2026 17:40:00"}, {"DRM", "MRKID", "POSID", "NETTOT", "TARIH"}.Select(Function(k) fatfis.Rows(0)(k).ToString))
+            Assert.Equal({"3", yeniid, "7", "250,5", "15.12.2026 17:40:00", "O'Neil Tekstil"}, {"DRM", "MRKID", "POSID", "NETTOT", "TARIH", "UNVAN"}.Select(Function(k) fatfis.Rows(0)(k).ToString))
             Dim detaylar = Sorgu("SELECT ID, MKOD, BRFIYAT FROM FATDETAY WHERE FATFISREF=" & yeniid & " ORDER BY ID")
             Assert.Equal({"M001", "M002"}, detaylar.Rows.Cast(Of DataRow).Select(Function(r) r("MKOD").ToString))
             Assert.Equal(50.5, detaylar.Rows(1)("BRFIYAT"))
@@ -94,7 +94,7 @@ Public Class RstDataisleTestleri
     Public Sub FaturasizTahsilatBirKezYazilir()
         Dim fisno As String = "H-" & YeniNo()
         Dim ds As New DataSet
-        TabloEkle(ds, "TAHSILATFATURASIZ", TAHSILAT, "FISNO=" & fisno & ";" & TARIH & ";TUTAR=75,25;POSACK=K1")
+        TabloEkle(ds, "TAHSILATFATURASIZ", TAHSILAT, "FISNO=" & fisno & ";" & TARIH & ";TUTAR=75,25;POSACK=K1;SATEL=O'Neil")
         Using pos As New Pos
             For i As Integer = 1 To 2
                 Assert.Equal("|TahsilatGonderok|||", pos.Gonder(Mesaj("TahsilatGonder", "K1", ds), "TahsilatGonderok", "TahsilatGondererr").Single)
@@ -104,37 +104,58 @@ Public Class RstDataisleTestleri
         Assert.Equal({"0", "75,25"}, {tahsilatlar.Rows.Cast(Of DataRow).Single()("FATREF").ToString, tahsilatlar.Rows(0)("TUTAR").ToString})
     End Sub
 
+    Private Const DEGISIMKOLON As String = "FISNO TARIH FIS_TARIH FIS_FISNO MREF BARKOD MKOD MACK MIKTAR BIRIM KDV FIYAT BREF FACT1 FACT2 MREF_2 BARKOD_2 MKOD_2 MACK_2 MIKTAR_2 BIRIM_2 KDV_2 FIYAT_2 BREF_2 FACT1_2 FACT2_2 ISYR BLM FBR AMBAR"
+    Private Const GUNSONUKOLON As String = "ID FIRMNO TARIH ISYR BLM SATELREF SATEL POSREF POSACK BANK1 BANK1TOP BANK2 BANK2TOP BANK3 BANK3TOP BANKTOP BANKFILITOP KASAREF KASA NAKITATUT NAKITGTUT NAKITCTUT NAKITTOP NAKITSATUT NAKITFILITOP"
+
     <Fact>
     Public Sub GunsonuYazilirVeTahsilatlariBaglanir()
         Dim eid As Integer = New Random().Next(100000, 999999)
-        Dim ds As New DataSet
-        TabloEkle(ds, "TAHSILATFATURASIZ", TAHSILAT, "FISNO=G-" & eid & ";" & TARIH & ";POSACK=K2;GSN=" & eid)
-        Dim gunsonu As New DataSet
-        TabloEkle(gunsonu, "GUNSONU", "ID FIRMNO TARIH ISYR BLM SATELREF SATEL POSREF POSACK BANK1 BANK1TOP BANK2 BANK2TOP BANK3 BANK3TOP BANKTOP BANKFILITOP KASAREF KASA NAKITATUT NAKITGTUT NAKITCTUT NAKITTOP NAKITSATUT NAKITFILITOP",
-                  "ID=" & eid & ";" & TARIH & ";POSACK=K2;NAKITTOP=1200,5")
         Using pos As New Pos
-            pos.Gonder(Mesaj("TahsilatGonder", "K2", ds), "TahsilatGonderok", "TahsilatGondererr")
-            For i As Integer = 1 To 2
-                Assert.Equal("|GunsonuGonderok|||", pos.Gonder(Mesaj("GunsonuGonder", "K2", gunsonu), "GunsonuGonderok", "GunsonuGondererr").Single)
+            ' Two registers send their end of day under the same local ID; each keeps its own payments.
+            For Each kasa In {"K2", "K4"}
+                Dim ds As New DataSet
+                TabloEkle(ds, "TAHSILATFATURASIZ", TAHSILAT, "FISNO=G-" & kasa & eid & ";" & TARIH & ";POSACK=" & kasa & ";GSN=" & eid)
+                pos.Gonder(Mesaj("TahsilatGonder", kasa, ds), "TahsilatGonderok", "TahsilatGondererr")
+            Next
+            For Each kasa In {"K2", "K4"}
+                Dim gunsonu As New DataSet
+                TabloEkle(gunsonu, "GUNSONU", GUNSONUKOLON, "ID=" & eid & ";" & TARIH & ";POSACK=" & kasa & ";SATEL=O'Neil;NAKITTOP=1200,5")
+                For i As Integer = 1 To 2
+                    Assert.Equal("|GunsonuGonderok|||", pos.Gonder(Mesaj("GunsonuGonder", kasa, gunsonu), "GunsonuGonderok", "GunsonuGondererr").Single)
+                Next
+                Dim yeni = Sorgu("SELECT ID, NAKITTOP FROM GUNSONU WHERE EID=" & eid & " AND POSACK='" & kasa & "'").Rows.Cast(Of DataRow).Single()
+                Assert.Equal(1200.5, yeni("NAKITTOP"))
+                Assert.Equal(yeni("ID").ToString, Sorgu("SELECT GSN FROM TAHSILAT WHERE FISNO='G-" & kasa & eid & "'").Rows(0)("GSN").ToString)
             Next
         End Using
-        Dim yeni = Sorgu("SELECT ID, NAKITTOP FROM GUNSONU WHERE EID=" & eid & " AND POSACK='K2'").Rows.Cast(Of DataRow).Single()
-        Assert.Equal(1200.5, yeni("NAKITTOP"))
-        Assert.Equal(yeni("ID").ToString, Sorgu("SELECT GSN FROM TAHSILAT WHERE FISNO='G-" & eid & "'").Rows(0)("GSN").ToString)
     End Sub
 
     <Fact>
     Public Sub DegisimFisnoBasinaBirKezYazilir()
         Dim fisno As String = "D-" & YeniNo()
         Dim ds As New DataSet
-        TabloEkle(ds, "DEGISIM", "FISNO TARIH FIS_TARIH FIS_FISNO MREF BARKOD MKOD MACK MIKTAR BIRIM KDV FIYAT BREF FACT1 FACT2 MREF_2 BARKOD_2 MKOD_2 MACK_2 MIKTAR_2 BIRIM_2 KDV_2 FIYAT_2 BREF_2 FACT1_2 FACT2_2 ISYR BLM FBR AMBAR",
-                  "FISNO=" & fisno & ";" & TARIH & ";FIS_TARIH=10.12.2026 00:00:00;FIS_FISNO=F0001;MKOD=M001;MKOD_2=M003;FIYAT_2=80")
+        TabloEkle(ds, "DEGISIM", DEGISIMKOLON,
+                  "FISNO=" & fisno & ";" & TARIH & ";FIS_TARIH=10.12.2026 00:00:00;FIS_FISNO=F0001;MKOD=M001;MACK=Levi's Kot;MKOD_2=M003;FIYAT_2=80")
         Using pos As New Pos
             For i As Integer = 1 To 2
                 Assert.Equal("|DegisimGonderok|||", pos.Gonder(Mesaj("DegisimGonder", "K1", ds), "DegisimGonderok", "DegisimGondererr").Single)
             Next
         End Using
-        Dim degisim = Sorgu("SELECT MKOD, MKOD_2, FIS_TARIH FROM DEGISIM WHERE FISNO='" & fisno & "'").Rows.Cast(Of DataRow).Single()
-        Assert.Equal({"M001", "M003", "10.12.2026 00:00:00"}, {degisim("MKOD").ToString, degisim("MKOD_2").ToString, degisim("FIS_TARIH").ToString})
+        Dim degisim = Sorgu("SELECT MKOD, MKOD_2, FIS_TARIH, MACK FROM DEGISIM WHERE FISNO='" & fisno & "'").Rows.Cast(Of DataRow).Single()
+        Assert.Equal({"M001", "M003", "10.12.2026 00:00:00", "Levi's Kot"}, {"MKOD", "MKOD_2", "FIS_TARIH", "MACK"}.Select(Function(k) degisim(k).ToString))
+    End Sub
+
+    <Fact>
+    Public Sub YazilamayanKayitHataCevabiVerir()
+        ' A code where a reference number belongs: the row can't be written, and the POS is told so.
+        Dim faturasiz As New DataSet, gunsonu As New DataSet, degisim As New DataSet
+        TabloEkle(faturasiz, "TAHSILATFATURASIZ", TAHSILAT, "FISNO=H-" & YeniNo() & ";" & TARIH & ";POSACK=K1;CARIREF=C002")
+        TabloEkle(gunsonu, "GUNSONU", GUNSONUKOLON, "ID=" & New Random().Next(100000, 999999) & ";" & TARIH & ";POSACK=K1;POSREF=K1")
+        TabloEkle(degisim, "DEGISIM", DEGISIMKOLON, "FISNO=D-" & YeniNo() & ";" & TARIH & ";FIS_TARIH=10.12.2026 00:00:00;MREF=M001")
+        Using pos As New Pos
+            For Each gonderi In {("TahsilatGonder", faturasiz), ("GunsonuGonder", gunsonu), ("DegisimGonder", degisim)}
+                Assert.Equal("|" & gonderi.Item1 & "err|K1 Verileri İşlenemedi||", pos.Gonder(Mesaj(gonderi.Item1, "K1", gonderi.Item2), gonderi.Item1 & "ok", gonderi.Item1 & "err").Single)
+            Next
+        End Using
     End Sub
 End Class

@@ -42,12 +42,6 @@ Public Class Pos
         Return cevaplar
     End Function
 
-    ''' <summary>True when nothing comes back within two seconds.</summary>
-    Public Function Sessiz(mesaj As String) As Boolean
-        ws.Send(mesaj)
-        Return gelenler.TryTake(Nothing, 2000) = False
-    End Function
-
     Public Sub Dispose() Implements IDisposable.Dispose
         ws.Close()
     End Sub

@@ -63,7 +63,7 @@ Public Class Veritabani
             y.Done(bitis, TdsYazici.DONE_MORE, 0)
             Return
         End If
-        Dim sql As String = Cevir(ifade)
+        Dim sql As String = Cevir(ifade, parametreler)
         Dim stmt As IntPtr
         If sqlite3_prepare16_v2(db, sql, -1, stmt, IntPtr.Zero) <> 0 Then Throw New SqlHatasi(SonHata())
         Try
@@ -222,7 +222,7 @@ Public Class Veritabani
         Loop
     End Function
 
-    Private Function Cevir(ifade As String) As String
+    Private Function Cevir(ifade As String, parametreler As Dictionary(Of String, Object)) As String
         Dim sql As String = ifade
         sql = Degistir(sql, "^\s*IF\s+OBJECT_ID\s*\(\s*'[^']*'\s*\)\s+IS\s+NULL\s+CREATE\s+TABLE\b", Function(m) "CREATE TABLE IF NOT EXISTS")
         sql = Degistir(sql, "\bSET\s+TRANSACTION\s+ISOLATION\s+LEVEL\s+(READ\s+(UN)?COMMITTED|REPEATABLE\s+READ|SERIALIZABLE|SNAPSHOT)\s*", Function(m) "")
@@ -251,7 +251,7 @@ Public Class Veritabani
             Next
         Next
         Dim ekle = Regex.Match(Maskele(sql), "^\s*INSERT\s+INTO\s+(\w+)\s*VALUES\s*\(", Secenek)
-        If ekle.Success Then Return EklemeCevir(sql, ekle)
+        If ekle.Success Then Return EklemeCevir(sql, ekle, parametreler)
         ' Any other statement: date literals become ISO text, which sorts and compares as dates.
         Return Regex.Replace(sql, "'((?:[^']|'')*)'", Function(m)
                                                            Dim tarih As String = TarihCevir(m.Groups(1).Value)
@@ -271,9 +271,9 @@ Public Class Veritabani
 
     ''' <summary>
     ''' INSERT INTO T VALUES(...) with no column list: the identity column is left out, as SQL Server
-    ''' does, and each quoted value is converted to its column's type or refused.
+    ''' does, and each quoted value or text parameter is converted to its column's type or refused.
     ''' </summary>
-    Private Function EklemeCevir(sql As String, ekle As Match) As String
+    Private Function EklemeCevir(sql As String, ekle As Match, parametreler As Dictionary(Of String, Object)) As String
         Dim kolonlar As New List(Of String()) ' name, type
         Dim stmt As IntPtr
         If sqlite3_prepare16_v2(db, "PRAGMA table_info(" & ekle.Groups(1).Value & ")", -1, stmt, IntPtr.Zero) <> 0 Then Throw New SqlHatasi(SonHata())
@@ -290,6 +290,10 @@ Public Class Veritabani
         For i As Integer = 0 To degerler.Count - 1
             Dim m = Regex.Match(degerler(i), "^'((?:[^']|'')*)'$")
             If m.Success Then degerler(i) = DegerCevir(m.Groups(1).Value.Replace("''", "'"), kolonlar(i)(1))
+            Dim parametre As Object = Nothing
+            If degerler(i).StartsWith("@") AndAlso parametreler IsNot Nothing AndAlso parametreler.TryGetValue(degerler(i), parametre) AndAlso TypeOf parametre Is String Then
+                degerler(i) = DegerCevir(parametre, kolonlar(i)(1))
+            End If
         Next
         Return "INSERT INTO " & ekle.Groups(1).Value & " (" & String.Join(", ", kolonlar.Select(Function(k) k(0))) & ") VALUES (" & String.Join(", ", degerler) & ")"
     End Function
