@@ -70,7 +70,7 @@ Module ServisModul
     End Sub
 
     ''' <summary>
-    ''' Jobs 4-7: the payload is the POS name between KASA tags, then the DataSet XML. Replies
+    ''' The uploads: the payload is the POS name between KASA tags, then the DataSet XML. Replies
     ''' "|Xok|...||" or "|Xerr|...||"; the receipts' ok frame carries DATAYAZ (ESKIID/YENIID) as XML.
     ''' </summary>
     Private Sub rstdataisle(session As WebSocketSession, komut As String, datasettex As String)

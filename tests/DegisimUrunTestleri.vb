@@ -1,4 +1,4 @@
-''' <summary>Job 2 (degisimurunyukle) and job 3 (DataHazirla), which fills the barcodes job 2 sends.</summary>
+''' <summary>degisimurunyukle, and DataHazirla, which fills the barcodes degisimurunyukle sends.</summary>
 <Collection("Servis")>
 Public Class DegisimUrunTestleri
     Private Const ETIKETLER As String = "<TELNO>{0}<TELNO><CARIKODU>{1}<CARIKODU><BARKOD>{2}<BARKOD><FATURANO>{3}<FATURANO>"

@@ -1,4 +1,4 @@
-''' <summary>Jobs 4-7: receipts, collections without invoice, end of day and exchanges sent by a POS.</summary>
+''' <summary>Receipts, collections without invoice, end of day and exchanges sent by a POS.</summary>
 <Collection("Servis")>
 Public Class RstDataisleTestleri
     Private Const TARIH As String = "TARIH=15.12.2026 17:40"

@@ -82,7 +82,7 @@ Public Module TestYardimci
         Next
     End Sub
 
-    ''' <summary>The message of jobs 4-7: "|komut|&lt;KASA&gt;kasa&lt;KASA&gt;XML||".</summary>
+    ''' <summary>The message of an upload: "|komut|&lt;KASA&gt;kasa&lt;KASA&gt;XML||".</summary>
     Function Mesaj(komut As String, kasa As String, ds As DataSet) As String
         Dim sw As New IO.StringWriter
         ds.WriteXml(sw, XmlWriteMode.WriteSchema)
