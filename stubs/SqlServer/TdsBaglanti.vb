@@ -208,7 +208,7 @@ Public Class TdsBaglanti
     Private Function ParametreOku(r As BinaryReader) As Object
         Dim tip As Byte = r.ReadByte()
         Select Case tip
-            Case &HE7, &HEF, &HA7, &HAF
+            Case TdsYazici.NVARCHAR, &HEF, &HA7, &HAF
                 Dim enUzun As Integer = r.ReadUInt16()
                 r.ReadBytes(5)
                 Dim bayt As Byte()
@@ -226,24 +226,24 @@ Public Class TdsBaglanti
                     If uzunluk = &HFFFF Then Return Nothing
                     bayt = r.ReadBytes(uzunluk)
                 End If
-                Return If(tip = &HE7 OrElse tip = &HEF, Encoding.Unicode.GetString(bayt), Encoding.GetEncoding(28591).GetString(bayt))
+                Return If(tip = TdsYazici.NVARCHAR OrElse tip = &HEF, Encoding.Unicode.GetString(bayt), Encoding.GetEncoding(28591).GetString(bayt))
             Case &H63
                 r.ReadInt32()
                 r.ReadBytes(5)
                 Dim uzunluk As Integer = r.ReadInt32()
                 If uzunluk = -1 Then Return Nothing
                 Return Encoding.Unicode.GetString(r.ReadBytes(uzunluk))
-            Case &H26, &H6D, &H68
+            Case TdsYazici.INTN, TdsYazici.FLTN, &H68
                 r.ReadByte()
                 Dim uzunluk As Integer = r.ReadByte()
                 Dim bayt As Byte() = r.ReadBytes(uzunluk)
                 If uzunluk = 0 Then Return Nothing
-                If tip = &H6D Then Return If(uzunluk = 8, BitConverter.ToDouble(bayt, 0), CDbl(BitConverter.ToSingle(bayt, 0)))
+                If tip = TdsYazici.FLTN Then Return If(uzunluk = 8, BitConverter.ToDouble(bayt, 0), CDbl(BitConverter.ToSingle(bayt, 0)))
                 Dim sayi As Long = 0
                 For i As Integer = uzunluk - 1 To 0 Step -1
                     sayi = (sayi << 8) Or bayt(i)
                 Next
-                If uzunluk < 8 AndAlso (bayt(uzunluk - 1) And &H80) <> 0 AndAlso tip = &H26 Then sayi -= 1L << (uzunluk * 8)
+                If uzunluk < 8 AndAlso (bayt(uzunluk - 1) And &H80) <> 0 AndAlso tip = TdsYazici.INTN Then sayi -= 1L << (uzunluk * 8)
                 Return sayi
         End Select
         Throw New IOException("parameter type " & tip & " is not supported")
