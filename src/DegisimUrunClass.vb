@@ -22,7 +22,6 @@ Public Class DegisimUrunClass
     ''' </summary>
     Public Sub Getcariharaket(session As WebSocketSession, datasettex As String)
         Try
-            Dim telno_ As String = ""
             Dim telno As String = Split(datasettex, "<TELNO>")(1)
             Dim cariokod_ As String = Split(datasettex, "<CARIKODU>")(1)
             Dim barkod_ As String = Split(datasettex, "<BARKOD>")(1)

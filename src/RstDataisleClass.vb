@@ -705,7 +705,7 @@ ttc:
                                     datayazoklistrow("YENIID") = faturadetayidrakamalindi.ToString
                                     datayazoklist.Rows.Add(datayazoklistrow)
                                     rcomm1.Parameters.Clear()
-                                    rcomm1.CommandText = "UPDATE FATFIS SET MRKID='" + faturadetayidrakamalindi.ToString + "',POSID=" + parametre(drow("ID").ToString) + " WHERE ID='" + faturadetayidrakamalindi.ToString + "'"
+                                    rcomm1.CommandText = "UPDATE FATFIS SET MRKID='" + faturadetayidrakamalindi + "',POSID=" + parametre(drow("ID").ToString) + " WHERE ID='" + faturadetayidrakamalindi + "'"
                                     rcomm1.ExecuteNonQuery()
 
                                 End If
