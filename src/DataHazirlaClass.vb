@@ -71,7 +71,7 @@ Public Class DataHazirlaClass
     End Sub
 
 #Region "IDisposable Support"
-    Private disposedValue As Boolean ' Grupları saymak için
+    Private disposedValue As Boolean ' Yinelenen çağrıları algılamak için
 
     ' IDisposable
     Protected Overridable Sub Dispose(disposing As Boolean)

@@ -339,7 +339,7 @@ Public Class DegisimUrunClass
     End Sub
 
 #Region "IDisposable Support"
-    Private disposedValue As Boolean ' Grupları saymak için
+    Private disposedValue As Boolean ' Yinelenen çağrıları algılamak için
 
     ' IDisposable
     Protected Overridable Sub Dispose(disposing As Boolean)
